@@ -28,17 +28,17 @@ Public Class RpcServer
             Return False
         End If
         Dim Hash As Byte()
-        Using SHA = Security.Cryptography.SHA256.Create
+        Using SHA = System.Security.Cryptography.SHA256.Create
             Hash = SHA.ComputeHash(AuthenticationPlan.CryptoChallenge.Concat(Mixin).ToArray)
         End Using
         Try
             Using Wc = New Net.WebClient
                 Dim CertData = Split(Wc.DownloadString("https://verimaps.example/verimaps/" & Username & ".acert"), vbCrLf, 2)
-                Using RSA = Security.Cryptography.RSA.Create
-                    Using RSACSP = New Security.Cryptography.RSACryptoServiceProvider
+                Using RSA = System.Security.Cryptography.RSA.Create
+                    Using RSACSP = New System.Security.Cryptography.RSACryptoServiceProvider
                         RSA.FromXmlString(CertData(1))
                         RSACSP.ImportParameters(RSA.ExportParameters(False))
-                        Dim ms_NoTimingAttack = New Security.Cryptography.RSAPKCS1SignatureDeformatter(RSACSP)
+                        Dim ms_NoTimingAttack = New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSACSP)
                         ms_NoTimingAttack.SetHashAlgorithm("SHA256")
                         IsAuthenticated = ms_NoTimingAttack.VerifySignature(Hash, SignedPayload)
                         LogLine("User attempts VeriMaps authentication: " & Username & "; successful: " & IsAuthenticated)
@@ -62,7 +62,7 @@ Public Class RpcServer
 
     Public Function SignOn(Name As String) As AuthenticationOptions Implements AbiathRPC.Bindings.IAbiathRpcServer.SignOn
         Dim ClientEndpoint As ServiceModel.Channels.RemoteEndpointMessageProperty = OperationContext.Current.IncomingMessageProperties(ServiceModel.Channels.RemoteEndpointMessageProperty.Name)
-        LogLine("User connects: " & Name & "; IP: " & ClientEndpoint.Address.ToString)
+        LogLine("User connects: " & Name & "; IP: " & ClientEndpoint?.Address)
         IsAuthenticated = False
         Client = OperationContext.Current.GetCallbackChannel(Of IAbiathRpcClient)()
         SyncLock ClientsLock
@@ -70,7 +70,7 @@ Public Class RpcServer
         End SyncLock
         Username = Name
         Dim Hash As Byte()
-        Using SHA = Security.Cryptography.SHA256.Create
+        Using SHA = System.Security.Cryptography.SHA256.Create
             Hash = SHA.ComputeHash(Guid.NewGuid.ToByteArray)
         End Using
         Dim Entry As ArpcUserPrivileges
@@ -208,7 +208,7 @@ Public Class RpcServer
             End SyncLock
         Else
             'We don't support password authentication; definitely no change
-            Return PasswordChangeStatus.NotViable
+            Return PasswordChangeStatus.NoPasswordAllowed
         End If
     End Function
 

@@ -75,8 +75,8 @@ Module Server
         tcpBinding.ReaderQuotas.MaxArrayLength = 12582912
         tcpBinding.ReaderQuotas.MaxStringContentLength = Int32.MaxValue
         tcpBinding.ReaderQuotas.MaxBytesPerRead = Int32.MaxValue
-        tcpBinding.ReliableSession.Enabled = True
-        tcpBinding.ReliableSession.Ordered = True
+        If tcpBinding.ReliableSession IsNot Nothing Then tcpBinding.ReliableSession.Enabled = True
+        If tcpBinding.ReliableSession IsNot Nothing Then tcpBinding.ReliableSession.Ordered = True
         tcpBinding.Security.Mode = SecurityMode.None
 
         ' Full binding
@@ -91,7 +91,7 @@ Module Server
 
         LogLine("Opened service host.")
 
-        SaveTimer = New System.Threading.Timer(AddressOf Every10Minutes, Nothing, 600000, 600000)
+        SaveTimer = New System.Threading.Timer(Sub(s) Every10Minutes(), Nothing, 600000, 600000)
 
         While Not Console.KeyAvailable
             Threading.Thread.Sleep(100)

@@ -28,9 +28,9 @@ namespace AbiathRPC.Bindings
 
     public static void ForceClearEventHandler(object Target, Type EventHolderType, string EventName)
     {
-      RuntimeHelpers.GetObjectValue(EventHolderType.GetField(EventName, BindingFlags.Instance | BindingFlags.Static | BindingFlags.NonPublic | BindingFlags.FlattenHierarchy).GetValue(RuntimeHelpers.GetObjectValue(Target)));
+      object key = RuntimeHelpers.GetObjectValue(EventHolderType.GetField(EventName, BindingFlags.Instance | BindingFlags.Static | BindingFlags.NonPublic | BindingFlags.FlattenHierarchy).GetValue(RuntimeHelpers.GetObjectValue(Target)));
       EventHandlerList eventHandlerList = (EventHandlerList) Target.GetType().GetProperty("Events", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(RuntimeHelpers.GetObjectValue(Target), (object[]) null);
-      eventHandlerList.RemoveHandler(RuntimeHelpers.GetObjectValue(Target), eventHandlerList[RuntimeHelpers.GetObjectValue(Target)]);
+      eventHandlerList.RemoveHandler(key, eventHandlerList[key]);
     }
   }
 }
