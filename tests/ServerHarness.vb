@@ -79,7 +79,7 @@ Public Class ServerProcess
     Public Sub Dispose() Implements IDisposable.Dispose
         AbortSessions()
         If Not Proc.HasExited Then Proc.Kill()
-        Directory.Delete(Folder, True)
+        If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
     End Sub
 
     Public Shared Sub WaitFor(Condition As Func(Of Boolean), What As String)

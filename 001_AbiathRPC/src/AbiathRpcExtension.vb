@@ -30,7 +30,7 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
 
     Function LoadExtensions() As List(Of IAbiatharExtension) Implements IAbiatharExtensionServer.LoadExtensions
         Instance = Me
-        Return {Me}.ToList
+        Return {CType(Me, IAbiatharExtension)}.ToList
     End Function
 
     Public ReadOnly Property Metadata As AbiatharExtensionMetadata Implements IAbiatharExtension.Metadata
@@ -82,7 +82,7 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
                                             CloseConnection()
                                         End Sub
 
-        Dim EditMenu = AbiatharForm.MainMenuStrip.Items.Find("DeleteToolStripMenuItem", True)(0)
+        Dim EditMenu = AbiatharForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.Find("DeleteToolStripMenuItem", True)).First
         AddHandler EditMenu.Click, Sub(Sender As Object, E As EventArgs) ScanForLevelSetChanges()
 
         Dim LevelNameLabel = Reflect.ForceGetProperty(Of ToolStripStatusLabel)(AbiatharForm, "LabelLevelName")
@@ -117,11 +117,11 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
         If ChPassDialog.ShowDialog() = DialogResult.OK Then
             Dim Result = Server.ChangePassword(ChPassDialog.TextOldPass.Text, ChPassDialog.TextNewPass.Text)
             Select Case Result
-                Case PasswordChangeStatus.OK
+                Case PasswordChangeStatus.Success
                     MsgBox("Password changed successfully.", MsgBoxStyle.Information)
-                Case PasswordChangeStatus.NeedPassword
+                Case PasswordChangeStatus.NoPasswordAllowed
                     MsgBox("This account does not have a password.", MsgBoxStyle.Exclamation)
-                Case PasswordChangeStatus.BadPassword
+                Case PasswordChangeStatus.IncorrectPassword
                     MsgBox("The original password was incorrect.", MsgBoxStyle.Exclamation)
             End Select
         End If
@@ -172,8 +172,8 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
         Binding.ReaderQuotas.MaxArrayLength = 12 * 1024 * 1024
         Binding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
         Binding.ReaderQuotas.MaxBytesPerRead = Integer.MaxValue
-        Binding.ReliableSession.Enabled = True
-        Binding.ReliableSession.Ordered = True
+        If Binding.ReliableSession IsNot Nothing Then Binding.ReliableSession.Enabled = True
+        If Binding.ReliableSession IsNot Nothing Then Binding.ReliableSession.Ordered = True
         Dim ServerEndpoint As New EndpointAddress("net.tcp://" & Address & ":" & Port & "/AbiathRPC")
         Dim ServmanNet As New DuplexChannelFactory(Of IAbiathRpcServer)(GetType(RpcClient), Binding, ServerEndpoint)
         Dim ClientContext As New InstanceContext(New RpcClient())
@@ -348,7 +348,7 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
     Private Sub DisableUnusableMenus()
         For Each Name In {"Save", "Reload", "Reconfig", "TimeMachine", "InfoplaneOverride", "ColorMappings", "AudioFiles", "SongMappings",
                           "Patches", "VeriMapsSignature", "HighSpeedMode", "WritePatches", "Undo", "Redo"}
-            AbiatharForm.MainMenuStrip.Items.Find(Name & "ToolStripMenuItem", True)(0).Enabled = False
+            AbiatharForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.Find(Name & "ToolStripMenuItem", True)).First.Enabled = False
         Next
     End Sub
 
