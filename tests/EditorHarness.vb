@@ -37,7 +37,11 @@ Public Class Editor
 
     ''' <summary>Clicks a menu item without waiting, since it may open a modal dialog.</summary>
     Public Shared Sub Click(Item As Func(Of ToolStripItem))
-        Form.BeginInvoke(Sub() Item().PerformClick())
+        Later(Sub() Item().PerformClick())
+    End Sub
+
+    Public Shared Sub Later(Work As Action)
+        Form.BeginInvoke(Work)
     End Sub
 
     Public Shared Function MenuItem(Name As String) As ToolStripItem
@@ -81,8 +85,8 @@ Public Class Editor
     End Sub
 
     ''' <summary>Connects and waits until the remote level set is open.</summary>
-    Public Shared Sub ConnectAndOpen(Host As ServerProcess, Username As String, Password As String)
-        Connect(Host.Port, Username, Password)
+    Public Shared Sub ConnectAndOpen(Host As ServerProcess, Username As String, Password As String, Optional UsePassword As Boolean = True)
+        Connect(Host.Port, Username, Password, UsePassword)
         ServerProcess.WaitFor(Function() OnUi(Function() Plugin.Server IsNot Nothing), "the level set to open")
     End Sub
 

@@ -16,6 +16,8 @@ Public Class ServerProcess
         For Each FileName In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
             File.Copy(FileName, Path.Combine(Folder, Path.GetFileName(FileName)))
         Next
+        Directory.CreateDirectory(Path.Combine(Folder, "verimaps"))
+        File.Copy(KeyPath("veri.acert"), Path.Combine(Folder, "verimaps", "veri.acert"))
         Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Listener.Start()
         Port = DirectCast(Listener.LocalEndpoint, Net.IPEndPoint).Port
@@ -54,6 +56,23 @@ Public Class ServerProcess
         Proc.StandardInput.Flush()
         Assert.True(Proc.WaitForExit(30000), "the server did not exit on a key press")
     End Sub
+
+    Public Shared Function KeyPath(Name As String) As String
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "verimaps", Name)
+    End Function
+
+    ''' <summary>Signs on as the sample VeriMaps user, signing the challenge with the given key.</summary>
+    Public Function ConnectVeriMaps(KeyFile As String, ByRef Accepted As Boolean) As Session
+        Dim S = Connect("veri")
+        Dim Mixin = Guid.NewGuid.ToByteArray
+        Using Rsa As New Security.Cryptography.RSACryptoServiceProvider, Sha = Security.Cryptography.SHA256.Create
+            Rsa.FromXmlString(File.ReadAllText(KeyPath(KeyFile)))
+            Dim Signer As New Security.Cryptography.RSAPKCS1SignatureFormatter(Rsa)
+            Signer.SetHashAlgorithm("SHA256")
+            Accepted = S.Server.AuthenticateVeriMaps(Mixin, Signer.CreateSignature(Sha.ComputeHash(S.Options.CryptoChallenge.Concat(Mixin).ToArray)))
+        End Using
+        Return S
+    End Function
 
     Public Function Connect(Name As String, Optional Password As String = Nothing) As Session
         Dim S As New Session(Port)

@@ -41,6 +41,15 @@ Public Class ServerJobTests
         Assert.Null(Host.Connect("anonymous").Options)
     End Sub
 
+    <Fact> Sub S2_VeriMapsSignaturesAreCheckedAgainstTheCertificate()
+        Dim Accepted As Boolean
+        Dim S = Host.ConnectVeriMaps("veri.key", Accepted)
+        Assert.True(Accepted)
+        Assert.Equal(PasswordChangeStatus.NoPasswordAllowed, S.Server.ChangePassword("", "x"))
+        Host.ConnectVeriMaps("other.key", Accepted)
+        Assert.False(Accepted)
+    End Sub
+
     <Fact> Sub S3_DownloadsTheLevelSet()
         Dim S = Host.Connect("editor", "editorpass")
         Dim Levels = S.Server.DownloadAllLevels()

@@ -16,6 +16,7 @@ Public Class ArpcServerConfig
     <BriberiaConfComment("List of users allowed to connect")> Public AllowedUsers As New List(Of ArpcUserPrivileges)
     <BriberiaConfComment("Whether to allow unauthenticated access")> Public OpenAccess As Boolean = False
     <BriberiaConfComment("Whether to allow all VeriMaps-authenticated users")> Public VeriMapsApproved As Boolean = True
+    <BriberiaConfComment("Where VeriMaps certificates (<user>.acert) are fetched from: a URL or folder ending in /")> Public VeriMapsCertSource As String = "https://verimaps.example/verimaps/"
     <BriberiaConfComment("Background tileset image")> Public BackTiles As String
     <BriberiaConfComment("Foreground/infoplane tileset image")> Public ForeTiles As String
     <BriberiaConfComment("GAMEMAPS file")> Public GameMaps As String

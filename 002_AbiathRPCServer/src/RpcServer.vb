@@ -33,7 +33,7 @@ Public Class RpcServer
         End Using
         Try
             Using Wc = New Net.WebClient
-                Dim CertData = Split(Wc.DownloadString("https://verimaps.example/verimaps/" & Username & ".acert"), vbCrLf, 2)
+                Dim CertData = Split(Wc.DownloadString(Config.VeriMapsCertSource & Username & ".acert"), vbCrLf, 2)
                 Using RSA = System.Security.Cryptography.RSA.Create
                     Using RSACSP = New System.Security.Cryptography.RSACryptoServiceProvider
                         RSA.FromXmlString(CertData(1))

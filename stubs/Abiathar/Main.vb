@@ -259,12 +259,22 @@ Public Class Main
 #End Region
 End Class
 
-Module Program
-    ''' <summary>Starts the editor; the first argument names an extension assembly to load.</summary>
+Public Module Program
+    ''' <summary>Starts the editor; the first argument names an extension assembly to load, the
+    ''' second a VeriMaps key to sign on with.</summary>
     <STAThread> Sub Main(Args As String())
         Application.EnableVisualStyles()
         Dim Form As New Main
+        If Args.Length > 1 Then Global.Abiathar.Main.VeriMapsCert = LoadCertificate(Args(1))
         If Args.Length > 0 Then Form.LoadExtensionAssembly(Args(0))
         Application.Run(Form)
     End Sub
+
+    ''' <summary>Loads a VeriMaps user's key (RSA XML); the user's name is the file's name.</summary>
+    Public Function LoadCertificate(KeyFile As String) As VeriMapsCertificate
+        Using Rsa As New Security.Cryptography.RSACryptoServiceProvider
+            Rsa.FromXmlString(IO.File.ReadAllText(KeyFile))
+            Return New VeriMapsCertificate With {.Name = IO.Path.GetFileNameWithoutExtension(KeyFile), .RSA = Rsa.ExportParameters(True)}
+        End Using
+    End Function
 End Module
