@@ -135,12 +135,14 @@ Public Class ServerLifecycleTests
             Next
             Dim S = Host.Connect("admin", "adminpass")
             S.Server.UpdateTiles(S.Server.DownloadAllLevels()(0).UniqueID, {New ChangedTileInformation With {.X = 1, .Y = 1, .Plane = 2, .NewTile = 12}}.ToList)
+            S.Server.UpdateTileinfo(2, {7, 1})
             Host.PressKey()
             Dim Conf = File.ReadAllText(Host.ConfigPath)
             Assert.DoesNotContain("adminpass", Conf)
             Assert.Contains("Password = " & Server.HashPassword("adminpass"), Conf)
             Dim Levels = GalaxyLevels.FromFiles(Path.Combine(Host.Folder, "GAMEMAPS.RPC"), Path.Combine(Host.Folder, "MAPHEAD.RPC"), Nothing, True)
             Assert.Equal(12, Levels.Levels(0).Data(1, 1, 2))
+            Assert.Equal(7, GalaxyTiles.FromFile(Path.Combine(Host.Folder, "TILEINFO.RPC"), 16, 16).BackTiles(2).AnimTime)
         End Using
     End Sub
 
