@@ -147,7 +147,7 @@ Public Class Main
     Public Sub SetCurLevel(ID As Byte)
         CurLevelID = ID
         If Levels.Levels.ContainsKey(ID) AndAlso Not LevelViewStates.ContainsKey(ID) Then
-            Dim Init As New AbiatharLevelViewStateInitializeEvent With {.Level = ID}
+            Dim Init As New AbiatharLevelViewStateInitializeEvent
             RaiseBusEvent(Init)
             LevelViewStates(ID) = New LevelViewState With {.Planes = Init.Planes}
             For Each Plane In Init.Planes

@@ -28,7 +28,6 @@ Namespace Interop
     End Class
 
     Public Class AbiatharLevelViewStateInitializeEvent
-        Public Level As Byte
         Public Planes As New List(Of ILevelRenderPlane)
     End Class
 
