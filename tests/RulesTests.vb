@@ -6,21 +6,6 @@ Public Class ServerRuleTests
         Assert.False(Server.CheckPassword(New ArpcUserPrivileges With {.Password = Hash, .PasswordIsHashed = True}, Hash))
         Assert.True(Server.CheckPassword(New ArpcUserPrivileges With {.Password = "pw"}, "pw"))
     End Sub
-
-    <Fact> Sub S10_SavesChangesAndDropsClosedConnections()
-        Dim Folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N"))).FullName
-        Server.Config = New ArpcServerConfig With {.GameMaps = Path.Combine(Folder, "MAPS"), .MapHead = Path.Combine(Folder, "HEAD")}
-        Server.LevelInfo = New Dictionary(Of Integer, LevelInformation) From {{3, New LevelInformation With {.Width = 1, .Height = 1, .Name = "L", .Signature = "", .Data = {1, 2, 3}, .UniqueID = Guid.NewGuid.ToByteArray}}}
-        Server.LevelsChanged = True
-        Dim Channel = New ChannelFactory(Of IAbiathRpcClient)(New BasicHttpBinding, New EndpointAddress("http://localhost:1/x")).CreateChannel()
-        DirectCast(Channel, ICommunicationObject).Abort()
-        Server.ServerInstances.Add(New RpcServer With {.Client = Channel})
-        Server.Every10Minutes()
-        Assert.Empty(Server.ServerInstances)
-        Assert.False(Server.LevelsChanged)
-        Assert.Equal(3, GalaxyLevels.FromFiles(Server.Config.GameMaps, Server.Config.MapHead, Nothing, True).Levels(3).Data(0, 0, 2))
-        Directory.Delete(Folder, True)
-    End Sub
 End Class
 
 Public Class BindingsTests
@@ -73,5 +58,32 @@ Public Class BindingsTests
         Reflect.ForceClearEventHandler(Source, GetType(EventSource), "EventPoke")
         Source.DoPoke()
         Assert.Equal(0, Count)
+    End Sub
+End Class
+
+<CollectionDefinition("Server in this process", DisableParallelization:=True)>
+Public Class InProcessServerCollection
+End Class
+
+<Collection("Server in this process")>
+Public Class SweepTests
+    <Fact> Sub S10_SweepSavesKeepsLiveClientsAndDropsGoneOnes()
+        Using Host As New ServerProcess(InProcess:=True)
+            Dim Live = Host.Connect("admin", "adminpass")
+            Dim Other = Host.Connect("editor", "editorpass")
+            Dim Gone = Host.Connect("editor", "editorpass")
+            Dim Id = Live.Server.DownloadAllLevels()(0).UniqueID
+            Live.Server.UpdateTiles(Id, {New ChangedTileInformation With {.X = 1, .Y = 0, .Plane = 0, .NewTile = 5}}.ToList)
+            Assert.NotEmpty(Other.Received("TilesChanged"))
+            Host.Sessions.Remove(Gone)
+            DirectCast(Gone.Server, ICommunicationObject).Abort()
+            ServerProcess.WaitFor(Function() Server.ServerInstances.Any(Function(s) s.Context.State = CommunicationState.Closed), "the server to see the aborted session")
+            Server.Every10Minutes()
+            Assert.Equal(2, Server.ServerInstances.Count)
+            Assert.False(Server.LevelsChanged)
+            Assert.Equal(5, GalaxyLevels.FromFiles(Path.Combine(Host.Folder, "GAMEMAPS.RPC"), Path.Combine(Host.Folder, "MAPHEAD.RPC"), Nothing, True).Levels(0).Data(1, 0, 0))
+            Other.Server.UpdateTiles(Id, {New ChangedTileInformation With {.X = 2, .Y = 0, .Plane = 0, .NewTile = 6}}.ToList)
+            Assert.Equal(6, DirectCast(Live.Received("TilesChanged")(1), List(Of ChangedTileInformation))(0).NewTile)
+        End Using
     End Sub
 End Class

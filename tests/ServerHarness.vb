@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Runs the server program from its build output on a copy of the shipped data, on a free port,
-''' under a pseudo-terminal so that a key press stops it as it would a user's console.
+''' under a pseudo-terminal so that a key press stops it as it would a user's console;
+''' or runs Server.Main in this process (once a process), in that copy as current folder until disposed.
 ''' </summary>
 Public Class ServerProcess
     Implements IDisposable
@@ -10,8 +11,9 @@ Public Class ServerProcess
     Public ReadOnly Output As New Text.StringBuilder
     Public ReadOnly Sessions As New List(Of Session)
     Private ReadOnly Proc As Process
+    Private ReadOnly StartFolder As String = Environment.CurrentDirectory
 
-    Sub New(Optional ConfigEdit As Func(Of String, String) = Nothing)
+    Sub New(Optional ConfigEdit As Func(Of String, String) = Nothing, Optional InProcess As Boolean = False)
         Directory.CreateDirectory(Folder)
         For Each FileName In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
             File.Copy(FileName, Path.Combine(Folder, Path.GetFileName(FileName)))
@@ -24,6 +26,12 @@ Public Class ServerProcess
         Listener.Stop()
         Dim Conf = File.ReadAllText(ConfigPath).Replace("Port = 3150", "Port = " & Port)
         File.WriteAllText(ConfigPath, If(ConfigEdit Is Nothing, Conf, ConfigEdit(Conf)))
+        If InProcess Then
+            Environment.CurrentDirectory = Folder
+            Call New Threading.Thread(Sub() Server.Main()) With {.IsBackground = True}.Start()
+            WaitFor(Function() Server.SaveTimer IsNot Nothing, "the server to start")
+            Return
+        End If
         Proc = New Process With {.StartInfo = New ProcessStartInfo("script", "-qfec ""mono AbiathRPCServer.exe"" /dev/null") With {
             .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}}
         AddHandler Proc.OutputDataReceived, Sub(s, e)
@@ -87,7 +95,7 @@ Public Class ServerProcess
     Public Sub AbortSessions()
         For Each S In Sessions
             Try
-                If Not Proc.HasExited Then S.Server.SignOff()
+                If Proc Is Nothing OrElse Not Proc.HasExited Then S.Server.SignOff()
             Catch ex As FaultException
             End Try
             DirectCast(S.Server, ICommunicationObject).Abort()
@@ -97,7 +105,8 @@ Public Class ServerProcess
 
     Public Sub Dispose() Implements IDisposable.Dispose
         AbortSessions()
-        If Not Proc.HasExited Then Proc.Kill()
+        If Proc IsNot Nothing AndAlso Not Proc.HasExited Then Proc.Kill()
+        Environment.CurrentDirectory = StartFolder
         If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
     End Sub
 

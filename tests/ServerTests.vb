@@ -1,22 +1,10 @@
-Public Class SharedServer
+Public Class ServerJobTests
     Implements IDisposable
-    Public ReadOnly Host As New ServerProcess
+    ' A server a test: it serves only so many sessions at once, and on Mono an aborted one does not always give its place back.
+    Private ReadOnly Host As New ServerProcess
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Dispose()
-    End Sub
-End Class
-
-Public Class ServerJobTests
-    Implements IClassFixture(Of SharedServer), IDisposable
-    Private ReadOnly Host As ServerProcess
-
-    Sub New(Fixture As SharedServer)
-        Host = Fixture.Host
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Host.AbortSessions()
     End Sub
 
     Private Function Pair() As Tuple(Of Session, Session)

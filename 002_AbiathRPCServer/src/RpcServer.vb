@@ -12,6 +12,7 @@ Public Class RpcServer
     Dim Username As String
     Dim UserRecord As ArpcUserPrivileges
     Public Client As IAbiathRpcClient
+    Public Context As InstanceContext
 
     Public Function AuthenticatePassword(Password As String) As Boolean Implements AbiathRPC.Bindings.IAbiathRpcServer.AuthenticatePassword
         If AuthenticationPlan.NoAuthNeeded Then
@@ -65,6 +66,7 @@ Public Class RpcServer
         LogLine("User connects: " & Name & "; IP: " & ClientEndpoint?.Address)
         IsAuthenticated = False
         Client = OperationContext.Current.GetCallbackChannel(Of IAbiathRpcClient)()
+        Context = OperationContext.Current.InstanceContext
         SyncLock ClientsLock
             ServerInstances.Add(Me)
         End SyncLock

@@ -136,6 +136,8 @@ Module Server
                                           Dim comm = DirectCast(serv.Client, ICommunicationObject)
                                           If comm.State = CommunicationState.Faulted Or comm.State = CommunicationState.Closed Then
                                               Return True
+                                          ElseIf Type.GetType("Mono.Runtime") IsNot Nothing Then
+                                              Return serv.Context.State = CommunicationState.Faulted Or serv.Context.State = CommunicationState.Closed
                                           Else
                                               Try
                                                   serv.Client.Ping()
