@@ -78,6 +78,8 @@ Public Class SweepTests
             Host.Sessions.Remove(Gone)
             DirectCast(Gone.Server, ICommunicationObject).Abort()
             ServerProcess.WaitFor(Function() Server.ServerInstances.Any(Function(s) s.Context.State = CommunicationState.Closed), "the server to see the aborted session")
+            Live.Server.UpdateTiles(Id, {New ChangedTileInformation With {.X = 3, .Y = 0, .Plane = 0, .NewTile = 7}}.ToList)
+            ServerProcess.WaitFor(Function() Other.Calls.Count = 2, "the relay past the gone client")
             Server.Every10Minutes()
             Assert.Equal(2, Server.ServerInstances.Count)
             Assert.False(Server.LevelsChanged)

@@ -83,6 +83,9 @@ Public Class ServerJobTests
         Assert.True(P.Item1.Server.DeleteLevel(Id))
         Assert.Equal(Id, P.Item2.Received("LevelDeleted")(0))
         Assert.False(P.Item2.Server.DownloadAllLevels().ContainsKey(5))
+        P.Item1.Server.CreateLevel(5, Info)
+        P.Item1.Server.UpdateTiles(Id, {New ChangedTileInformation With {.X = 1, .Y = 1, .Plane = 0, .NewTile = 3}}.ToList)
+        Assert.Equal(0, P.Item2.Server.DownloadAllLevels()(5).GetTile(1, 1, 0))
     End Sub
 
     <Fact> Sub S7_TileinfoEditsAreRelayed()

@@ -184,11 +184,13 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
             NewServer = ServmanNet.CreateChannel(ClientContext)
             Dim AuthOptions = NewServer.SignOn(Username)
             If AuthOptions Is Nothing Then
+                ServmanNet.Abort()
                 MsgBox("Permission to connect is denied.", MsgBoxStyle.Exclamation)
                 Exit Sub
             End If
 
             If Not VeriMaps And Not AuthOptions.PasswordAuthAllowed Then
+                ServmanNet.Abort()
                 MsgBox("The server did not offer password authentication.", MsgBoxStyle.Exclamation)
                 Exit Sub
             End If
@@ -211,17 +213,20 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
                     SignatureBytes = Signature.CreateSignature(HashableBytes)
                 End Using
                 If Not NewServer.AuthenticateVeriMaps(RandomBytes, SignatureBytes) Then
+                    ServmanNet.Abort()
                     MsgBox("The server could not validate the VeriMaps signature.", MsgBoxStyle.Exclamation)
                     Exit Sub
                 End If
             Else
                 'Password authentication
                 If Not NewServer.AuthenticatePassword(Password) Then
+                    ServmanNet.Abort()
                     MsgBox("Password incorrect.", MsgBoxStyle.Exclamation)
                     Exit Sub
                 End If
             End If
         Catch Ex As Exception
+            ServmanNet.Abort()
             MsgBox("The AbiathRPC server is unavailable.", MsgBoxStyle.Exclamation)
             Exit Sub
         End Try
@@ -234,6 +239,7 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
                 If MsgBox("The server version (" & VersionCheck & ") is different than the client version (1.0)!" &
                           "This mismatch may cause undesirable behavior. Connect anyway?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.Critical) _
                     <> MsgBoxResult.Yes Then
+                    ServmanNet.Abort()
                     Exit Sub
                 End If
             End If
@@ -369,9 +375,8 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
     End Sub
 
     Private Function BitmapFromBytes(ByVal Bytes() As Byte) As Bitmap
-        Using Stream As New IO.MemoryStream(Bytes)
-            Return Bitmap.FromStream(Stream)
-        End Using
+        Dim Stream As New IO.MemoryStream(Bytes) 'Left open: the bitmap reads from it for as long as it lives
+        Return Bitmap.FromStream(Stream)
     End Function
 
 #End Region

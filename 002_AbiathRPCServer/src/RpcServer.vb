@@ -123,9 +123,12 @@ Public Class RpcServer
     Public Function DeleteLevel(ID As Byte()) As Boolean Implements AbiathRPC.Bindings.IAbiathRpcServer.DeleteLevel
         RequireAuthentication()
         SyncLock LevelsLock
-            Dim Index = LevelPositions(New Guid(ID))
+            Dim GuidID = New Guid(ID)
+            If Not LevelPositions.ContainsKey(GuidID) Then Return False
+            Dim Index = LevelPositions(GuidID)
             If Not LevelInfo.ContainsKey(Index) Then Return False
             LevelInfo.Remove(Index)
+            LevelPositions.Remove(GuidID)
             LevelsChanged = True
             NotifyOtherClients(Sub(c) c.LevelDeleted(ID))
             Return True
@@ -185,7 +188,10 @@ Public Class RpcServer
         SyncLock ClientsLock
             For Each i In ServerInstances.Except({Me})
                 If i.IsAuthenticated Then
-                    Notification(i.Client)
+                    Try
+                        Notification(i.Client)
+                    Catch ex As Exception
+                    End Try
                 End If
             Next
         End SyncLock
