@@ -1,5 +1,3 @@
-using System.Runtime.CompilerServices;
-
 namespace AbiathRPC.Bindings
 {
   public sealed class AbiathRpcVersion

@@ -2,7 +2,6 @@ using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.ComponentModel;
 using System.Reflection;
-using System.Runtime.CompilerServices;
 
 namespace AbiathRPC.Bindings
 {
@@ -12,24 +11,23 @@ namespace AbiathRPC.Bindings
     public static void ForceSetEnumField(object Target, string FieldName, int Data)
     {
       FieldInfo field = Target.GetType().GetField(FieldName, BindingFlags.Instance | BindingFlags.NonPublic);
-      field.SetValue(RuntimeHelpers.GetObjectValue(Target), RuntimeHelpers.GetObjectValue(Enum.ToObject(field.FieldType, (object) Data)));
+      field.SetValue(Target, Enum.ToObject(field.FieldType, Data));
     }
 
-    public static T ForceGetProperty<T>(object Target, string FieldName)
+    public static T ForceGetProperty<T>(object Target, string PropertyName)
     {
-      object[] arguments = (object[]) null;
-      return Conversions.ToGenericParameter<T>(Target.GetType().GetProperty(FieldName, BindingFlags.Instance | BindingFlags.NonPublic).GetValue(RuntimeHelpers.GetObjectValue(Target), arguments));
+      return (T) Target.GetType().GetProperty(PropertyName, BindingFlags.Instance | BindingFlags.NonPublic).GetValue(Target, null);
     }
 
     public static void ForceCallMethod(object Target, string MethodName, object[] Args)
     {
-      Target.GetType().GetMethod(MethodName, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(RuntimeHelpers.GetObjectValue(Target), Args);
+      Target.GetType().GetMethod(MethodName, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(Target, Args);
     }
 
     public static void ForceClearEventHandler(object Target, Type EventHolderType, string EventName)
     {
-      object key = RuntimeHelpers.GetObjectValue(EventHolderType.GetField(EventName, BindingFlags.Instance | BindingFlags.Static | BindingFlags.NonPublic | BindingFlags.FlattenHierarchy).GetValue(RuntimeHelpers.GetObjectValue(Target)));
-      EventHandlerList eventHandlerList = (EventHandlerList) Target.GetType().GetProperty("Events", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(RuntimeHelpers.GetObjectValue(Target), (object[]) null);
+      object key = EventHolderType.GetField(EventName, BindingFlags.Instance | BindingFlags.Static | BindingFlags.NonPublic | BindingFlags.FlattenHierarchy).GetValue(Target);
+      EventHandlerList eventHandlerList = (EventHandlerList) Target.GetType().GetProperty("Events", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(Target, null);
       eventHandlerList.RemoveHandler(key, eventHandlerList[key]);
     }
   }

@@ -1,6 +1,5 @@
 using FMod;
 using System;
-using System.Runtime.CompilerServices;
 
 namespace AbiathRPC.Bindings
 {
@@ -16,9 +15,9 @@ namespace AbiathRPC.Bindings
     public TaggedGalaxyLevel(GalaxyLevel NormalLevel)
       : base(NormalLevel.Width, NormalLevel.Height)
     {
-      ((GalaxyLevel) this).Data = NormalLevel.Data;
-      ((GalaxyLevel) this).Sig = NormalLevel.Sig;
-      ((GalaxyLevel) this).Name = NormalLevel.Name;
+      this.Data = NormalLevel.Data;
+      this.Sig = NormalLevel.Sig;
+      this.Name = NormalLevel.Name;
       this.Tag = Guid.NewGuid();
     }
   }
