@@ -39,9 +39,9 @@ Public Class RpcServer
                     Using RSACSP = New System.Security.Cryptography.RSACryptoServiceProvider
                         RSA.FromXmlString(CertData(1))
                         RSACSP.ImportParameters(RSA.ExportParameters(False))
-                        Dim ms_NoTimingAttack = New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSACSP)
-                        ms_NoTimingAttack.SetHashAlgorithm("SHA256")
-                        IsAuthenticated = ms_NoTimingAttack.VerifySignature(Hash, SignedPayload)
+                        Dim Verifier = New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSACSP)
+                        Verifier.SetHashAlgorithm("SHA256")
+                        IsAuthenticated = Verifier.VerifySignature(Hash, SignedPayload)
                         LogLine("User attempts VeriMaps authentication: " & Username & "; successful: " & IsAuthenticated)
                         Return IsAuthenticated
                     End Using
@@ -173,7 +173,7 @@ Public Class RpcServer
 
     Public Function GetServerVersion(ClientVer As String) As String Implements AbiathRPC.Bindings.IAbiathRpcServer.GetServerVersion
         RequireAuthentication()
-        Return "1.0"
+        Return AbiathRpcVersion.Current
     End Function
 
     Public Sub RequireAuthentication()

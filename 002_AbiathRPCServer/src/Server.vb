@@ -1,12 +1,9 @@
 Imports System.IO
-Imports System.Reflection
 Imports System.ServiceModel
 Imports AbiathRPC.Bindings
 Imports FMod
 Imports System.Text
 Imports System.Security.Cryptography
-Imports System.Net.Mail
-Imports AbiathRPC
 
 Module Server
     Public Config As New ArpcServerConfig
@@ -155,11 +152,8 @@ Module Server
     End Sub
 
     Public Function HashPassword(Password As String) As String
-        Using MD5Provider As New SHA512CryptoServiceProvider
-            Dim data() As Byte
-            data = System.Text.Encoding.UTF8.GetBytes(Password)
-            Dim retVal As String = System.Convert.ToBase64String(MD5Provider.ComputeHash(data))
-            Return retVal
+        Using SHA512Provider As New SHA512CryptoServiceProvider
+            Return Convert.ToBase64String(SHA512Provider.ComputeHash(Encoding.UTF8.GetBytes(Password)))
         End Using
     End Function
 
