@@ -82,8 +82,8 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
                                             CloseConnection()
                                         End Sub
 
-        Dim EditMenu = AbiatharForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.Find("DeleteToolStripMenuItem", True)).First
-        AddHandler EditMenu.Click, Sub(Sender As Object, E As EventArgs) ScanForLevelSetChanges()
+        Dim DeleteLevelItem = AbiatharForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.Find("DeleteToolStripMenuItem", True)).First
+        AddHandler DeleteLevelItem.Click, Sub(Sender As Object, E As EventArgs) ScanForLevelSetChanges()
 
         Dim LevelNameLabel = Reflect.ForceGetProperty(Of ToolStripStatusLabel)(AbiatharForm, "LabelLevelName")
         AddHandler LevelNameLabel.TextChanged, Sub(Sender As Object, E As EventArgs) LevelLabelChanged()
@@ -234,8 +234,8 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
         MyUsername = Username
 
         Try
-            Dim VersionCheck = NewServer.GetServerVersion("1.0")
-            If VersionCheck <> "1.0" Then
+            Dim VersionCheck = NewServer.GetServerVersion(AbiathRpcVersion.Current)
+            If VersionCheck <> AbiathRpcVersion.Current Then
                 If MsgBox("The server version (" & VersionCheck & ") is different than the client version (1.0)!" &
                           "This mismatch may cause undesirable behavior. Connect anyway?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.Critical) _
                     <> MsgBoxResult.Yes Then

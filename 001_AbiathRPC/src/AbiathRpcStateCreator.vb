@@ -10,12 +10,12 @@ Public Class AbiathRpcStateCreator
 
     Function CreateStateWrapper() As Abiathar.Interop.IAbiatharState
         ' Create a new type derived from the type of RealState.
-        Dim wname As New AssemblyName("AbiathRPC.Dynamic")
-        Dim wdin As AssemblyBuilder = Thread.GetDomain().DefineDynamicAssembly(wname, AssemblyBuilderAccess.Run)
-        Dim winModule As ModuleBuilder = wdin.DefineDynamicModule("AbiathRPC.Dynamic.Module")
-        Dim wtin As TypeBuilder = winModule.DefineType("RpcStateWrapper", TypeAttributes.Public)
-        wtin.AddInterfaceImplementation(GetType(Abiathar.Interop.IAbiatharState))
-        wtin.SetParent(RealState.GetType())
+        Dim AsmName As New AssemblyName("AbiathRPC.Dynamic")
+        Dim AsmBuilder As AssemblyBuilder = Thread.GetDomain().DefineDynamicAssembly(AsmName, AssemblyBuilderAccess.Run)
+        Dim ModBuilder As ModuleBuilder = AsmBuilder.DefineDynamicModule("AbiathRPC.Dynamic.Module")
+        Dim WrapperBuilder As TypeBuilder = ModBuilder.DefineType("RpcStateWrapper", TypeAttributes.Public)
+        WrapperBuilder.AddInterfaceImplementation(GetType(Abiathar.Interop.IAbiatharState))
+        WrapperBuilder.SetParent(RealState.GetType())
 
         Dim UnimplementedProcs As New Dictionary(Of String, MethodInfo)
         For Each m As MethodInfo In Me.GetType().GetMethods().Where(Function(mi As MethodInfo) mi.Name.StartsWith("Rpc"))
@@ -23,32 +23,32 @@ Public Class AbiathRpcStateCreator
         Next
 
         ' Add a field that stores the AbiathRpcStateCreator instance that created this.
-        Dim GuffField As FieldBuilder = wtin.DefineField("StateCreator", Me.GetType(), FieldAttributes.Public)
+        Dim CreatorField As FieldBuilder = WrapperBuilder.DefineField("StateCreator", Me.GetType(), FieldAttributes.Public)
 
         ' Construct the Rpc* functions.
         For Each Proc In UnimplementedProcs
-            Dim VoodooBuilder As MethodBuilder = wtin.DefineMethod(Proc.Key, MethodAttributes.Public Or MethodAttributes.Virtual, Proc.Value.ReturnType, Proc.Value.GetParameters().Select(Function(p As ParameterInfo) p.ParameterType).ToArray())
-            Dim ILGen As ILGenerator = VoodooBuilder.GetILGenerator()
+            Dim ProcBuilder As MethodBuilder = WrapperBuilder.DefineMethod(Proc.Key, MethodAttributes.Public Or MethodAttributes.Virtual, Proc.Value.ReturnType, Proc.Value.GetParameters().Select(Function(p As ParameterInfo) p.ParameterType).ToArray())
+            Dim ILGen As ILGenerator = ProcBuilder.GetILGenerator()
             ILGen.Emit(OpCodes.Ldarg_0) ' this
-            ILGen.Emit(OpCodes.Ldfld, GuffField) ' StateCreator
+            ILGen.Emit(OpCodes.Ldfld, CreatorField) ' StateCreator
             For n = 1 To Proc.Value.GetParameters().Length
                 ILGen.Emit(OpCodes.Ldarg, n) ' function args
             Next
             ILGen.Emit(OpCodes.Callvirt, Proc.Value)
             ILGen.Emit(OpCodes.Ret)
             Dim InterfaceMethod = GetType(Abiathar.Interop.IAbiatharState).GetMethod(Proc.Key.Substring(3))
-            wtin.DefineMethodOverride(VoodooBuilder, InterfaceMethod)
+            WrapperBuilder.DefineMethodOverride(ProcBuilder, InterfaceMethod)
         Next
-        Dim wtin2 As Type = wtin.CreateType()
+        Dim WrapperType As Type = WrapperBuilder.CreateType()
 
         ' Instantiate the new wrapper object.
-        Dim wobj As Object = wtin2.GetConstructor(System.Type.EmptyTypes).Invoke(Nothing)
+        Dim Wrapper As Object = WrapperType.GetConstructor(System.Type.EmptyTypes).Invoke(Nothing)
 
         ' Assign the originating AbiathRpcStateCreator instance to the wrapper.
-        wtin2.GetField("StateCreator").SetValue(wobj, Me)
+        WrapperType.GetField("StateCreator").SetValue(Wrapper, Me)
 
         ' Spit out the wrapper object... As an Abiathar.Interop.IAbiatharState, after all.
-        Return wobj
+        Return Wrapper
     End Function
 
     Sub RpcPushUndoStack(Action As Abiathar.Interop.IUndoableAction)
