@@ -406,14 +406,10 @@ Public Class AbiathRpcExtension : Implements IAbiatharExtensionServer, IAbiathar
 
     Public Sub SubmitUpdates()
         For Each Level In PendingTileChanges.GroupBy(Function(t) t.Item1)
-            Dim Id = Level.Key
-            Dim ServerId = ServerIdsByLocalId(Id)
-            Server.UpdateTiles(ServerId, Level.Select(Function(t) t.Item2).ToList)
+            Server.UpdateTiles(ServerIdsByLocalId(Level.Key), Level.Select(Function(t) t.Item2).ToList)
         Next
         For Each Level In PendingPlaneUpdates.GroupBy(Function(t) t.Item1)
-            Dim Id = Level.Key
-            Dim ServerId = ServerIdsByLocalId(Id)
-            Server.UpdatePlanes(ServerId, Level.ToDictionary(Function(t) t.Item2,
+            Server.UpdatePlanes(ServerIdsByLocalId(Level.Key), Level.ToDictionary(Function(t) t.Item2,
                             Function(PlaneTuple)
                                 Dim TheLevel = Main.Levels.Levels(PlaneTuple.Item1)
                                 Dim NewPlane(0 To TheLevel.Width * TheLevel.Height - 1) As UShort
