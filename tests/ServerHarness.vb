@@ -105,7 +105,10 @@ Public Class ServerProcess
 
     Public Sub Dispose() Implements IDisposable.Dispose
         AbortSessions()
-        If Proc IsNot Nothing AndAlso Not Proc.HasExited Then Proc.Kill()
+        If Proc IsNot Nothing AndAlso Not Proc.HasExited Then
+            Proc.Kill()
+            Proc.WaitForExit() 'A second Dispose must not kill it again before Mono sees it gone
+        End If
         Environment.CurrentDirectory = StartFolder
         If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
     End Sub
